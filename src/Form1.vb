@@ -414,6 +414,7 @@ Public Class Form1
 
             Dim licznik1 As Integer = 0
             Dim _last_Akronim As String = ""
+            Dim POM_VATClass As CDNRVAT.VATClass
 
             For Each row As DataRow In DATA1.Rows
 
@@ -428,7 +429,6 @@ Public Class Form1
 
                     My.Application.DoEvents()
 
-                    Dim POM_VATClass As CDNRVAT.VATClass
                     Try
 
                         Dim pom_vatElement As CDNRVAT.VATElement
@@ -441,33 +441,9 @@ Public Class Form1
 
                             If _last_Akronim.Trim <> "" Then
 
-                                Try
-
-                                    ' POM_VATClass is declared inside the loop without an
-                                    ' initializer, so VB keeps its value between iterations. Here
-                                    ' it still holds the record built from the previous document's
-                                    ' rows.
-                                    Dim pom_string_duplik As String = POM_VATClass.SprawdzDuplikatVATEx(0)
-
-                                    ' An empty result means no duplicate was found. Otherwise the
-                                    ' record is not saved and the listed documents are logged.
-                                    If pom_string_duplik = "" Then
-
-                                        JK_OPT_Sesja.Save()
-
-                                        JK_Bibliotekax_4.JK_Reduktor_Pamieci.JK_Redukuj_Pamiec()
-
-                                    Else
-
-                                        dodajopis("#CBłąd generowania zapisu VAT! - duplikacja z dokumentem(ami): " & pom_string_duplik)
-                                    End If
-                                Catch ex As Exception
-
-                                    JK_Bibliotekax_4.Module_JK_Funkcje.oo()
-
-                                    dodajopis("#CBłąd generowania zapisu VAT! - błąd kontroli duplikacji " & ex.Message)
-
-                                End Try
+                                ' Here POM_VATClass still holds the record built from the
+                                ' previous document's rows.
+                                Zapisz_VAT(POM_VATClass)
 
                             End If
 
@@ -695,6 +671,8 @@ Public Class Form1
 
             Next
 
+            ' The last document's record is still open.
+            If _last_Akronim.Trim <> "" Then Zapisz_VAT(POM_VATClass)
 
             ' Logs out once, after all rows.
             Module_OPT_LogowanieAutomatyczne.Wylogowanie()
@@ -706,6 +684,36 @@ Public Class Form1
         TSL_Status.Visible = True
         TSL_Status.Text = ""
 
+    End Sub
+
+
+    ''' <summary>
+    ''' Saves the record unless a saved record duplicates it; then the listed documents are logged.
+    ''' </summary>
+    Private Sub Zapisz_VAT(ByVal POM_VATClass As CDNRVAT.VATClass)
+        Try
+
+            Dim pom_string_duplik As String = POM_VATClass.SprawdzDuplikatVATEx(0)
+
+            ' An empty result means no duplicate was found. Otherwise the
+            ' record is not saved and the listed documents are logged.
+            If pom_string_duplik = "" Then
+
+                JK_OPT_Sesja.Save()
+
+                JK_Bibliotekax_4.JK_Reduktor_Pamieci.JK_Redukuj_Pamiec()
+
+            Else
+
+                dodajopis("#CBłąd generowania zapisu VAT! - duplikacja z dokumentem(ami): " & pom_string_duplik)
+            End If
+        Catch ex As Exception
+
+            JK_Bibliotekax_4.Module_JK_Funkcje.oo()
+
+            dodajopis("#CBłąd generowania zapisu VAT! - błąd kontroli duplikacji " & ex.Message)
+
+        End Try
     End Sub
 
 
