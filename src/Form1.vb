@@ -467,9 +467,10 @@ Public Class Form1
                                     If (row.Item(36).ToString.Replace(" ", "").Replace("-", "").Trim <> "") Then
 
                                         ' The NIP is matched without its country prefix, as
-                                        ' Dodaj_KNT stores it. An exception from either lookup
-                                        ' hands the row to Dodaj_KNT.
-                                        pom_KNT = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Nip='" & row.Item(36).ToString.Replace(" ", "").Replace("-", "").Replace(JK_Bibliotekax_4.JK_NIP.JK_NIP_oddaj_Kraj(row.Item(36).ToString.Trim), "").Trim.Replace("'", "''") & "'")
+                                        ' Dodaj_KNT stores it; VB's Replace leaves a NIP with no
+                                        ' prefix as it is. An exception from either lookup hands
+                                        ' the row to Dodaj_KNT.
+                                        pom_KNT = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Nip='" & Replace(row.Item(36).ToString.Replace(" ", "").Replace("-", ""), JK_Bibliotekax_4.JK_NIP.JK_NIP_oddaj_Kraj(row.Item(36).ToString.Trim), "").Trim.Replace("'", "''") & "'")
 
                                     Else
 

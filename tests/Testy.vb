@@ -121,15 +121,16 @@ Public Class Testy
 
     <Test>
     Public Sub Import_kontrahenci_i_kody_eksportu()
-        Sql("INSERT INTO cdn.Kontrahenci (Knt_Kod, Knt_Nip) VALUES (@p0, @p1)", "ALFA", "5260250274")
+        Sql("INSERT INTO cdn.Kontrahenci (Knt_Kod, Knt_Nip) VALUES (@p0, @p1), (@p2, @p3)", "ALFA", "5260250274", "BETA", "123456789")
         Using f As Form1 = Start()
-            Wczytaj(f, Plik(Dok("A/1", "2026-02-01", "1.00", "0.23", "1.23", "23", "PLN", "Alfa", "Polska", "PL", "PL 526-025-02-74"),
+            Wczytaj(f, Plik(Dok("A/1", "2026-02-01", "1.00", "0.23", "1.23", "23", "PLN", "Alfa", "Polska", "PL", "526-025-02-74"),
                             Dok("A/2", "2026-02-02", "1.00", "0.23", "1.23", "23", "PLN", "Zły NIP", "Polska", "PL", "1234567890"),
                             Dok("A/3", "2026-02-03", "1.00", "0.00", "1.00", "NP", "GBP", "Brit Ltd", "Wielka Brytania", "GB", "GB123456"),
-                            Dok("A/4", "2026-02-04", "1.00", "0.00", "1.00", "NP", "CHF", "Swiss AG", "Szwajcaria", "CH", "")))
+                            Dok("A/4", "2026-02-04", "1.00", "0.00", "1.00", "NP", "CHF", "Swiss AG", "Szwajcaria", "CH", ""),
+                            Dok("A/5", "2026-02-05", "1.00", "0.00", "1.00", "NP", "EUR", "Beta GmbH", "Niemcy", "DE", "DE 123-456-789")))
             f.Button_Zapisz.PerformClick()
         End Using
-        Assert.AreEqual("A/1:0:2 A/2:0:3 A/3:1:4 A/4:3:1",
+        Assert.AreEqual("A/1:0:2 A/2:0:4 A/3:1:5 A/4:3:1 A/5:0:3",
                         Sql("SELECT string_agg(concat_ws(':', VaN_Dokument, VaN_Export, VaN_PodId), ' ' ORDER BY VaN_Dokument) FROM cdn.VatNag"))
         Assert.AreEqual("1::18", Sql("SELECT concat_ws(':', Knt_Finalny, Knt_Nip, length(Knt_Kod)) FROM cdn.Kontrahenci WHERE Knt_Nazwa1 = 'Zły NIP'"))
         StringAssert.Contains("Błędny NIP: 1234567890", Module_Form_Status.Form_Status.RTB_Opis.Text)
