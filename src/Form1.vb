@@ -365,18 +365,20 @@ Public Class Form1
                 da = New OleDb.OleDbDataAdapter(cmd)
 
 
-                da.Fill(_DataTable)
-
-
-                da.Dispose()
-                cmd.Dispose()
-                cnt.Close()
-                cnt.Dispose()
-
                 Try
-                    System.IO.File.Delete(OpenFileDialog1.FileName.Replace(OpenFileDialog1.SafeFileName, "") & "schema.ini")
-                Catch ex As Exception
-                    JK_Bibliotekax_4.Module_JK_Funkcje.oo()
+                    da.Fill(_DataTable)
+                Finally
+
+                    da.Dispose()
+                    cmd.Dispose()
+                    cnt.Close()
+                    cnt.Dispose()
+
+                    Try
+                        System.IO.File.Delete(OpenFileDialog1.FileName.Replace(OpenFileDialog1.SafeFileName, "") & "schema.ini")
+                    Catch ex As Exception
+                        JK_Bibliotekax_4.Module_JK_Funkcje.oo()
+                    End Try
                 End Try
 
                 ' CopyToDataTable throws when Select matches no rows. An empty file therefore
@@ -549,7 +551,8 @@ Public Class Form1
 
                             Try
                                 ' Currency is set only for a non-empty code other than PLN. A
-                                ' failed lookup is swallowed and WalutaDoVAT is left as it was.
+                                ' failed lookup drops the document: the outer Catch logs it, and
+                                ' the record is not saved in PLN with foreign amounts.
                                 If (JK_Bibliotekax_4.Module_JK_Funkcje.JK_Null(row.Item(26), "") & "").ToString.Trim.ToUpper <> "PLN" And (JK_Bibliotekax_4.Module_JK_Funkcje.JK_Null(row.Item(26), "") & "").ToString.Trim.ToUpper <> "" Then
 
                                     Dim pom_WAL As CDNHeal.Waluta = JK_OPT_Sesja.CreateObject("CDN.Waluty").Item("WNa_Symbol='" & (row.Item(26) & "").ToString.Replace("'", "''") & "'")
@@ -561,6 +564,9 @@ Public Class Form1
                             Catch ex11 As Exception
 
                                 JK_Bibliotekax_4.Module_JK_Funkcje.oo()
+
+                                _last_Akronim = ""
+                                Throw
 
                             End Try
 

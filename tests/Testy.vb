@@ -98,7 +98,8 @@ Public Class Testy
             Dim p As String = Plik(Dok("FV/1", "2026-01-10", "100.00", "23.00", "123.00", "23%", "PLN", "Alfa", "Polska", "PL", "526-025-02-74"),
                                    Dok("FV/1", "2026-01-10", "50.00", "0.00", "50.00", "ZW", "PLN", "Alfa", "Polska", "PL", "526-025-02-74"),
                                    Dok("FV/2", "2026-01-11", "200.00", "0.00", "200.00", "NP", "EUR", "Beta GmbH", "Niemcy", "DE", "DE123456789"),
-                                   Dok("FV/3", "2026-01-12", "-10.00", "-2.30", "-12.30", "23", "", "Jan Kowalski", "Polska", "PL", ""))
+                                   Dok("FV/3", "2026-01-12", "-10.00", "-2.30", "-12.30", "23", "", "Jan Kowalski", "Polska", "PL", ""),
+                                   Dok("FV/4", "2026-01-13", "10.00", "0.00", "10.00", "NP", "XYZ", "Alfa", "Polska", "PL", "526-025-02-74"))
             Wczytaj(f, p)
             f.Button_Zapisz.PerformClick()
             Assert.AreEqual("FV/1:PLN:0::0:150.00:23.00:Alfa:2 FV/2:EUR:10:DE:0:200.00:0.00:Beta GmbH:3 FV/3:PLN:0::1:-10.00:-2.30:Jan Kowalski:1",
@@ -109,6 +110,7 @@ Public Class Testy
                             Sql("SELECT string_agg(concat_ws(':', VaN_Dokument, DeA_Kod, DAt_WartoscTxt), ' ' ORDER BY VaN_Dokument, DeA_Kod) FROM cdn.DokAtrybuty JOIN cdn.VatNag ON VaN_VaNId = DAt_VaNId JOIN cdn.DefAtrybuty ON DeA_DeAId = DAt_DeAId WHERE VaN_Dokument = 'FV/1'"))
             Assert.AreEqual("5260250274:5260250274::0 DE123456789:123456789:DE:3",
                             Sql("SELECT string_agg(concat_ws(':', Knt_Kod, Knt_Nip, Knt_NipKraj, Knt_Export), ' ' ORDER BY Knt_KntId) FROM cdn.Kontrahenci WHERE Knt_KntId > 1"))
+            StringAssert.Contains("WNa_Symbol='XYZ'", Module_Form_Status.Form_Status.RTB_Opis.Text)
 
             Wczytaj(f, p)
             f.Button_Zapisz.PerformClick()
