@@ -415,7 +415,7 @@ Public Class Form1
             dodajopis("Liczba dokumentów do przeniesienia: " & DATA1.Rows.Count & IIf(demo = True, " - wersja DEMO przenosi max 5 dokumentów.", ""))
 
             Dim licznik1 As Integer = 0
-            Dim _last_Akronim As String = ""
+            Dim _last_Dokument As String = ""
             Dim POM_VATClass As CDNRVAT.VATClass
 
             For Each row As DataRow In DATA1.Rows
@@ -438,10 +438,10 @@ Public Class Form1
                         ' Rows sharing column 0 form one VAT record, and each row adds one
                         ' element. A change of value closes the previous record and opens a new
                         ' one, so rows of one document must be adjacent.
-                        If _last_Akronim.Trim <> (row.Item(0) & "").trim Then
+                        If _last_Dokument.Trim <> (row.Item(0) & "").trim Then
 
 
-                            If _last_Akronim.Trim <> "" Then
+                            If _last_Dokument.Trim <> "" Then
 
                                 ' Here POM_VATClass still holds the record built from the
                                 ' previous document's rows.
@@ -531,7 +531,7 @@ Public Class Form1
 
                             POM_VATClass.Dokument = row.Item(0) & "".Trim
 
-                            _last_Akronim = POM_VATClass.Dokument.Trim
+                            _last_Dokument = POM_VATClass.Dokument.Trim
 
                             POM_VATClass.Typ = 2
 
@@ -565,7 +565,7 @@ Public Class Form1
 
                                 JK_Bibliotekax_4.Module_JK_Funkcje.oo()
 
-                                _last_Akronim = ""
+                                _last_Dokument = ""
                                 Throw
 
                             End Try
@@ -654,8 +654,6 @@ Public Class Form1
                         pom_vatElement.VAT = CDec(row.Item(7).ToString.Replace(".", ","))
 
 
-                        Dim AKRONIM As Object = ""
-
                     Catch ex As Exception
 
 
@@ -679,7 +677,7 @@ Public Class Form1
             Next
 
             ' The last document's record is still open.
-            If _last_Akronim.Trim <> "" Then Zapisz_VAT(POM_VATClass)
+            If _last_Dokument.Trim <> "" Then Zapisz_VAT(POM_VATClass)
 
             ' Logs out once, after all rows.
             Module_OPT_LogowanieAutomatyczne.Wylogowanie()
@@ -733,7 +731,7 @@ Public Class Form1
             dodajopis("Liczba dokumentów do przeniesienia: " & DATA11.Rows.Count & IIf(demo = True, " - wersja DEMO przenosi max 5 dokumentów.", ""))
 
             Dim licznik1 As Integer = -1
-            Dim _last_Akronim As String = ""
+            Dim _last_Dokument As String = ""
 
             For Each row As DataRow In DATA11.Rows
 
@@ -753,10 +751,10 @@ Public Class Form1
 
                         Dim pom_vatElement As CDNRVAT.VATElement
 
-                        If _last_Akronim.Trim <> (row.Item(0) & "").trim Then
+                        If _last_Dokument.Trim <> (row.Item(0) & "").trim Then
 
 
-                            If _last_Akronim.Trim <> "" Then
+                            If _last_Dokument.Trim <> "" Then
 
                                 Try
 
@@ -850,7 +848,7 @@ Public Class Form1
 
                             POM_VATClass.Dokument = row.Item(0) & "".Trim
 
-                            _last_Akronim = POM_VATClass.Dokument.Trim
+                            _last_Dokument = POM_VATClass.Dokument.Trim
 
                             POM_VATClass.Typ = 2
 
@@ -905,8 +903,6 @@ Public Class Form1
                         pom_vatElement.Netto = CDec(row.Item(6).ToString.Replace(".", ","))
                         pom_vatElement.VAT = CDec(row.Item(7).ToString.Replace(".", ","))
 
-
-                        Dim AKRONIM As Object = ""
 
 
                     Catch ex As Exception
