@@ -223,14 +223,14 @@ Public Class Form1
 
 
     Private Sub Button_Wczytaj_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_Wczytaj.Click
-        Wczytaj_XLS()
+        Wczytaj_CSV()
     End Sub
 
     Private Sub Button_Zapisz_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_Zapisz.Click
-        Zapisz_XLS()
+        Zapisz_CSV()
     End Sub
 
-    Private Sub Zapisz_XLS()
+    Private Sub Zapisz_CSV()
 
         ' The import runs only after a successful automatic login with "KB;KP".
         If Module_OPT_LogowanieAutomatyczne.JK_CDN_LogowanieAutomatyczne("KB;KP", Nothing) = True Then
@@ -297,7 +297,7 @@ Public Class Form1
     ''' Reads the chosen CSV through ACE OLE DB into _DataTable, with all columns as text, sorted by
     ''' F2.
     ''' </summary>
-    Private Sub Wczytaj_XLS()
+    Private Sub Wczytaj_CSV()
 
         _DataTable = New DataTable
 
