@@ -61,11 +61,11 @@ Public Class Form1
 
         ' The attribute code comes from the settings, with quotes doubled for the SQL literal.
         ' When no row matches, the ID stays 0 and the attribute is not written.
-        Dim _p2 As DataTable = JK_Bibliotekax_4.Module_JK_Tabele.Tabela_Select("DeA_DeAId", "cdn.DefAtrybuty", "DeA_Kod = '" & JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("Kod atrybutu NR_ZAMOWIENIA", False).ToString.Trim.Replace("'", "''") & "'", "", False, 0)
-        If _p2.Rows.Count > 0 Then _Atr_NR_ZAMOWIENIA_ID = _p2.Rows(0).Item("DeA_DeAId")
+        Dim _DefAtrybuty As DataTable = JK_Bibliotekax_4.Module_JK_Tabele.Tabela_Select("DeA_DeAId", "cdn.DefAtrybuty", "DeA_Kod = '" & JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("Kod atrybutu NR_ZAMOWIENIA", False).ToString.Trim.Replace("'", "''") & "'", "", False, 0)
+        If _DefAtrybuty.Rows.Count > 0 Then _Atr_NR_ZAMOWIENIA_ID = _DefAtrybuty.Rows(0).Item("DeA_DeAId")
 
-        _p2 = JK_Bibliotekax_4.Module_JK_Tabele.Tabela_Select("DeA_DeAId", "cdn.DefAtrybuty", "DeA_Kod = '" & JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("Kod atrybutu Formy płatności", False).ToString.Trim.Replace("'", "''") & "'", "", False, 0)
-        If _p2.Rows.Count > 0 Then _Atr_FPL_ID = _p2.Rows(0).Item("DeA_DeAId")
+        _DefAtrybuty = JK_Bibliotekax_4.Module_JK_Tabele.Tabela_Select("DeA_DeAId", "cdn.DefAtrybuty", "DeA_Kod = '" & JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("Kod atrybutu Formy płatności", False).ToString.Trim.Replace("'", "''") & "'", "", False, 0)
+        If _DefAtrybuty.Rows.Count > 0 Then _Atr_FPL_ID = _DefAtrybuty.Rows(0).Item("DeA_DeAId")
 
 
         My.Application.DoEvents()
@@ -263,7 +263,7 @@ Public Class Form1
             ' Combo entries are ";"-separated, with the database name in the second field.
             Dim Baza_Wybrana() As String = ComboBox_Bazy_Wielofirmowosc.Text.Split(";")
 
-            Dim pp2 As String = "Data Source=" & JK_Bibliotekax_4.Module_JK_Tabele._Serwer & ";Initial Catalog=" & Baza_Wybrana(1) & ";" & IIf(JK_Bibliotekax_4.Module_JK_Tabele._Serwer_Integrated_Security = True, "Integrated Security=True", "user id=" & JK_Bibliotekax_4.Module_JK_Tabele._Serwer_User & ";password=" & JK_Bibliotekax_4.Module_JK_Tabele._Serwer_Haslo).ToString
+            Dim strConn As String = "Data Source=" & JK_Bibliotekax_4.Module_JK_Tabele._Serwer & ";Initial Catalog=" & Baza_Wybrana(1) & ";" & IIf(JK_Bibliotekax_4.Module_JK_Tabele._Serwer_Integrated_Security = True, "Integrated Security=True", "user id=" & JK_Bibliotekax_4.Module_JK_Tabele._Serwer_User & ";password=" & JK_Bibliotekax_4.Module_JK_Tabele._Serwer_Haslo).ToString
 
             ' Errors from closing the previous connection are ignored so the new one can still be
             ' opened.
@@ -274,7 +274,7 @@ Public Class Form1
             End Try
 
 
-            JK_Bibliotekax_4.Module_JK_Tabele.Connection_Baza = New System.Data.SqlClient.SqlConnection(pp2)
+            JK_Bibliotekax_4.Module_JK_Tabele.Connection_Baza = New System.Data.SqlClient.SqlConnection(strConn)
 
             JK_Bibliotekax_4.Module_JK_Tabele.Connection_Baza.Open()
 
@@ -484,7 +484,7 @@ Public Class Form1
 
                                 End If
 
-                            Catch exx As Exception
+                            Catch ex As Exception
 
                                 pom_KNT = Dodaj_KNT(row)
 
@@ -561,7 +561,7 @@ Public Class Form1
 
                                 End If
 
-                            Catch ex11 As Exception
+                            Catch ex As Exception
 
                                 JK_Bibliotekax_4.Module_JK_Funkcje.oo()
 
@@ -804,7 +804,7 @@ Public Class Form1
                                     End If
 
                                 End If
-                            Catch ex11 As Exception
+                            Catch ex As Exception
 
                                 pom_KNT = Dodaj_KNT(row)
 
