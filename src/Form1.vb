@@ -84,8 +84,7 @@ Public Class Form1
     ''' </summary>
     Function Dodaj_KNT(ByVal pom_tab_TraNag_row As System.Data.DataRow) As CDNHeal.Kontrahent
 
-        Dim pom_KNT As CDNHeal.Kontrahent = New CDNHeal.KontrahentClass
-        pom_KNT = Nothing
+        Dim pom_KNT As CDNHeal.Kontrahent = Nothing
 
         ' When the setting is TAK, no counterparty is created and every document goes to
         ' !NIEOKREŚLONY!.

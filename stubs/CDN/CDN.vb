@@ -234,10 +234,6 @@ Namespace CDNHeal
 
     End Class
 
-    Public Class KontrahentClass
-        Inherits Kontrahent
-    End Class
-
     Public Class Waluta
         Inherits CDNBase.Obiekt
 
