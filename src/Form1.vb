@@ -615,17 +615,17 @@ Public Class Form1
 
                             End If
 
-                            Dim POM_NIPkraju As String = (row.Item(33) & "").ToString.Trim.ToUpper
+                            Dim POM_KrajISO As String = (row.Item(33) & "").ToString.Trim.ToUpper
                             Dim POM_NIPnumer As String = (row.Item(36) & "").ToString.Trim
 
                             ' These run after the OSS block, so for GB and CH they replace the
                             ' Export 10 set there. Column 33 is the ISO code from the CSV, while
                             ' the OSS block uses the counterparty's address country.
-                            If POM_NIPkraju = "GB" And POM_NIPnumer = "" Then
+                            If POM_KrajISO = "GB" And POM_NIPnumer = "" Then
                                 POM_VATClass.Export = 6
-                            ElseIf POM_NIPkraju = "GB" And POM_NIPnumer <> "" Then
+                            ElseIf POM_KrajISO = "GB" And POM_NIPnumer <> "" Then
                                 POM_VATClass.Export = 1
-                            ElseIf POM_NIPkraju = "CH" Then
+                            ElseIf POM_KrajISO = "CH" Then
                                 POM_VATClass.Export = 3
                             End If
 
